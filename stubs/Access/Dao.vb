@@ -10,7 +10,7 @@ Namespace Global.Microsoft.Office.Interop.Access.Dao
             Using con As New SqliteConnection("Data Source=" & SrcName & ";FailIfMissing=True")
                 con.Open()
                 Using cmd As New SqliteCommand("VACUUM INTO ?", con)
-                    cmd.Parameters.Add(New SqliteParameter(DbType.String, DstName))
+                    cmd.Parameters.Add(New SqliteParameter With {.Value = DstName})
                     cmd.ExecuteNonQuery()
                 End Using
             End Using
