@@ -432,6 +432,7 @@ Halt:
         Dim res As String
 
         builder.Item("Data Source") = PathAppend(GetOurPath(), "Offering Helper.mdb")
+        builder.Item("Mode") = "ReadWrite"
 
         Using db As New MyOleDb(builder.ConnectionString, MyOleDb.ParamTypeEnum.ConnectionString)
             Dim sql As String = "SELECT `Data1` FROM `Local Data` WHERE `Key` = 'LastLogUpload'"

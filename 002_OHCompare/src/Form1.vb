@@ -35,7 +35,7 @@ Public Class Form1
             End If
         Next
         ' Matching is case-sensitive. Any other or missing task closes the form at once.
-        If (Task = "Compare" Or Task = "Test") Then
+        If (Task = "Compare" Or Task = "Test" Or Task = "UploadLog") Then
             ' A 1 ms timer lets Load finish and the message loop start before the task runs.
             Timer1.Interval = 1
             Timer1.Start()
@@ -69,6 +69,8 @@ Public Class Form1
                 WriteLog("OHCompare Test Start")
                 oc.Test()
                 WriteLog("OHCompare Test End")
+            ElseIf (Task = "UploadLog") Then
+                oc.UploadLogfile()
             End If
         Catch ex As Exception
             ' Logs whatever the comparer gathered before the failure.

@@ -90,18 +90,18 @@ Err_Handler:
     Public Function GetRegPath(ByVal strValueName As String) As String
         Dim strPath As String
 
-        ' Backslashes become underscores so the program path forms one key name, giving one key
-        ' per install folder.
-        strPath = "HKEY_CURRENT_USER\Software\Selvelio Consulting\Offering Helper Plus\" & Replace(GetOurPath, "\", "_")
+        ' The platform's path separators become underscores so the program path forms one key name,
+        ' giving one key per install folder.
+        strPath = "HKEY_CURRENT_USER\Software\Selvelio Consulting\Offering Helper Plus\" & Replace(GetOurPath, Path.DirectorySeparatorChar, "_")
         GetRegPath = ReadRegKey(strPath, strValueName)
     End Function
 
     Public Function LoadCloudSetting(ByVal strValueName As String) As String
         Dim strPath As String
 
-        strPath = "HKEY_CURRENT_USER\Software\Selvelio Consulting\Offering Helper Plus\" & Replace(GetOurPath, "\", "_")
+        strPath = "HKEY_CURRENT_USER\Software\Selvelio Consulting\Offering Helper Plus\" & Replace(GetOurPath, Path.DirectorySeparatorChar, "_")
         ' Cloud settings are further keyed by the DataPath value, converted the same way.
-        strPath = strPath & "\Cloud Settings\" & Replace(GetRegPath("DataPath"), "\", "_")
+        strPath = strPath & "\Cloud Settings\" & Replace(GetRegPath("DataPath"), Path.DirectorySeparatorChar, "_")
         LoadCloudSetting = ReadRegKey(strPath, strValueName)
     End Function
 

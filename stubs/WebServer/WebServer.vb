@@ -125,7 +125,7 @@ Module WebServer
     ' NULL is an empty value, an empty string is "", a "|" is doubled.
     Private Function Text(value As Object) As String
         If IsDBNull(value) Then Return ""
-        If TypeOf value Is Date Then Return CDate(value).ToString("yyyy-MM-dd HH:mm:ss")
+        If TypeOf value Is Date Then Return CDate(value).ToString("yyyy-MM-dd HH:mm:ss.FFFFFFF")
         Dim s As String = Convert.ToString(value, Globalization.CultureInfo.InvariantCulture)
         Return If(s = "", """""", s.Replace("|", "||"))
     End Function
