@@ -52,9 +52,11 @@ Public Class CComparerTests
     End Sub
 
     <Fact>
-    Public Sub UploadLogfileSendsWhatCameAfterTheLastUpload()
+    Public Sub UploadLogSendsWhatCameAfterTheLastUpload()
         WriteLog("First part")
-        Call New CComparer().UploadLogfile()
+        Using program As Process = StartProgram("OHCompare.exe", "/Task=UploadLog")
+            Assert.True(program.WaitForExit(60000))
+        End Using
         Dim uploads As String = Path.Combine(ServerData, "UploadLog.txt")
         Assert.Contains("First part", File.ReadAllText(uploads))
         WriteLog("Second part")
