@@ -2,27 +2,46 @@ Imports System.IO
 Imports System.Threading
 Imports OHCompare
 
-' OHCompare's jobs through CComparer as Form1 uses it, on the setup stand-in's data and against the
-' web server stand-in.
-Public Class CComparerTests
+' One web server stand-in and one pair of data folders for all of CComparerTests: Mono reads a
+' registry key from disk once per process, so the setup must always write the same values.
+Public Class CComparerFixture
     Implements IDisposable
 
-    Private ReadOnly Data As String = TempFolder()
-    Private ReadOnly ServerData As String = TempFolder()
-    Private ReadOnly Server As New WebServerStandIn(ServerData, "REPLACE_WITH_24_CHAR_KEY", "dbuser", "dbpass")
+    Public ReadOnly Data As String = TempFolder()
+    Public ReadOnly ServerData As String = TempFolder()
+    Public ReadOnly Server As New WebServerStandIn(ServerData, "REPLACE_WITH_24_CHAR_KEY", "dbuser", "dbpass")
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Server.Dispose()
+        Directory.Delete(Data, True)
+        Directory.Delete(ServerData, True)
+    End Sub
+End Class
+
+' OHCompare's jobs through CComparer as Form1 uses it, on the setup stand-in's data (made anew by
+' the setup program before each test) and against the web server stand-in.
+Public Class CComparerTests
+    Implements IClassFixture(Of CComparerFixture), IDisposable
+
+    Private ReadOnly Data As String
+    Private ReadOnly ServerData As String
     Private ReadOnly Log As String = Path.Combine(GetOurPath(), "errorlog.txt")
 
-    Public Sub New()
-        Setup.Setup.Run(GetOurPath(), Data, New Uri(Server.Url).Authority, ServerData, "dbuser", "dbpass", "Church")
+    Public Sub New(fixture As CComparerFixture)
+        Data = fixture.Data
+        ServerData = fixture.ServerData
+        Dim arguments As String = String.Format("""/OHCompare={0}"" ""/Data={1}"" /Server={2} ""/ServerData={3}"" /DbUser=dbuser /DbPassword=dbpass /Database=Church",
+                                                GetOurPath(), Data, New Uri(fixture.Server.Url).Authority, ServerData)
+        Using setup As Process = StartProgram("Setup.exe", arguments)
+            setup.WaitForExit()
+        End Using
         File.Delete(Log)
+        File.Delete(Path.Combine(ServerData, "UploadLog.txt"))
         MainForm = New Form1
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         MainForm.Dispose()
-        Server.Dispose()
-        Directory.Delete(Data, True)
-        Directory.Delete(ServerData, True)
     End Sub
 
     Private Sub Change(file As String, ParamArray sql() As String)

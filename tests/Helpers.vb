@@ -36,7 +36,7 @@ Module Helpers
 End Module
 
 ' The web server stand-in, started on a free local port.
-Class WebServerStandIn
+Public Class WebServerStandIn
     Implements IDisposable
 
     Public ReadOnly Url As String
@@ -58,7 +58,7 @@ End Class
 
 ' A listener of the test's own: gives its answers in turn (the last one again after that) and keeps
 ' what it was sent. Gate, when given, holds each answer until it is set.
-Class Listener
+Public Class Listener
     Implements IDisposable
 
     Public ReadOnly Url As String

@@ -21,7 +21,7 @@ Public Class InstallHelperTests
             Return m.Result.ToInt32()
         End Function
 
-        Public Function Text(question As String) As String
+        Public Function AtomText(question As String) As String
             Return Marshal.PtrToStringAnsi(g_quark_to_string(CUInt(Ask(question))))
         End Function
     End Class
@@ -49,13 +49,13 @@ Public Class InstallHelperTests
             Application.DoEvents()
             ' A test process never has exactly the two arguments.
             Assert.Equal(-1, form.Ask("WM_OHREQUESTPROGRESS"))
-            Assert.Equal("Invalid command line parameters", form.Text("WM_OHREQUESTMESSAGE"))
+            Assert.Equal("Invalid command line parameters", form.AtomText("WM_OHREQUESTMESSAGE"))
             form.DownloadCompleteCallback(Nothing, New AsyncCompletedEventArgs(Nothing, False, Nothing))
             Assert.Equal(101, form.Ask("WM_OHREQUESTPROGRESS"))
             Dim failure As New Net.WebException("The remote server returned an error: (404) Not Found.", New IOException("No such file"))
             form.DownloadCompleteCallback(Nothing, New AsyncCompletedEventArgs(failure, False, Nothing))
             Assert.Equal(-1, form.Ask("WM_OHREQUESTPROGRESS"))
-            Assert.Equal(failure.Message & vbNewLine & "No such file", form.Text("WM_OHREQUESTMESSAGE"))
+            Assert.Equal(failure.Message & vbNewLine & "No such file", form.AtomText("WM_OHREQUESTMESSAGE"))
         End Using
     End Sub
 

@@ -8,10 +8,10 @@ Imports System.IO
 Imports Microsoft.Win32
 Imports OHCompare
 
-Public Module Setup
+Module Setup
 
     Private Const ProgramKey As String = "HKEY_CURRENT_USER\Software\Selvelio Consulting\Offering Helper Plus\"
-    Public Const NamesDDL As String = "CREATE TABLE `Names` (" & vbCrLf & "`ID` int NOT NULL," & vbCrLf & "`LastName` varchar(50)," & vbCrLf &
+    Private Const NamesDDL As String = "CREATE TABLE `Names` (" & vbCrLf & "`ID` int NOT NULL," & vbCrLf & "`LastName` varchar(50)," & vbCrLf &
         "`FirstName` varchar(50)," & vbCrLf & "PRIMARY KEY (`ID`)" & vbCrLf & ")"
 
     Sub Main(args() As String)
@@ -23,7 +23,7 @@ Public Module Setup
         Run(s("OHCompare"), s("Data"), s("Server"), s("ServerData"), s("DbUser"), s("DbPassword"), s("Database"))
     End Sub
 
-    Public Sub Run(ohFolder As String, dataFolder As String, server As String, serverData As String,
+    Private Sub Run(ohFolder As String, dataFolder As String, server As String, serverData As String,
                    dbUser As String, dbPassword As String, database As String)
         ohFolder = Path.GetFullPath(ohFolder).TrimEnd(Path.DirectorySeparatorChar)
         dataFolder = Path.GetFullPath(dataFolder).TrimEnd(Path.DirectorySeparatorChar)
