@@ -27,6 +27,8 @@ Module Setup
                    dbUser As String, dbPassword As String, database As String)
         ohFolder = Path.GetFullPath(ohFolder).TrimEnd(Path.DirectorySeparatorChar)
         dataFolder = Path.GetFullPath(dataFolder).TrimEnd(Path.DirectorySeparatorChar)
+        Directory.CreateDirectory(dataFolder)
+        Directory.CreateDirectory(serverData)
         Dim ourKey As String = ProgramKey & ohFolder.Replace(Path.DirectorySeparatorChar, "_"c)
         Registry.SetValue(ourKey, "DataPath", dataFolder)
         Registry.SetValue(ourKey, "NamesFilename", "Names.mdb")
