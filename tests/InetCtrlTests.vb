@@ -109,6 +109,14 @@ Public Class InetCtrlTests
             Assert.Equal(2, garbled.Bodies.Count)
             Assert.NotEqual(garbled.Bodies(0), garbled.Bodies(1))
         End Using
+        ' An answer that isn't base64 is asked for again as well, by OHCompare's InetCtrl too.
+        For Each c As Object In {Ctl, New OHCompare.InetCtrl}
+            Using garbled As New Listener(">>OK>>" & Sha1Hex("fresh") & "not base64",
+                                          ">>OK>>" & Sha1Hex("fresh") & Convert.ToBase64String(Encoding.UTF8.GetBytes("fresh")))
+                Assert.Equal("fresh", c.ServerCmd(garbled.Url, "FetchRS", Ctl.MakePacketElement(SQL)))
+                Assert.Equal(2, garbled.Bodies.Count)
+            End Using
+        Next
         Using bad As New Listener(">>BadPacketFormat>>")
             Assert.Equal("", Ctl.ServerCmd(bad.Url, "FetchRS", Ctl.MakePacketElement(SQL)))
             Assert.Equal(-997, Ctl.StatusCode)

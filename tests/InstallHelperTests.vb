@@ -66,6 +66,8 @@ Public Class InstallHelperTests
             Application.DoEvents()
             form.Ask("WM_OHREQUESTSHUTDOWN")
             Assert.True(form.IsDisposed)
+            ' The cancelled download then completes, with no error.
+            form.DownloadCompleteCallback(Nothing, New AsyncCompletedEventArgs(Nothing, True, Nothing))
         End Using
     End Sub
 

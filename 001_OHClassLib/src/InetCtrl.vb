@@ -107,7 +107,7 @@ Public Class InetCtrl
 
   Function GetURL(url As String) As String
 
-    Dim resp As HttpWebResponse
+    Dim resp As HttpWebResponse = Nothing
     Dim req As HttpWebRequest
     Dim sr As StreamReader
     Dim result As String
@@ -150,15 +150,18 @@ Public Class InetCtrl
       WriteLog(ex.StackTrace)
       result = ""
 
+    Finally
+      If resp IsNot Nothing Then resp.Close()
     End Try
 
     If (Thread.CurrentThread.Equals(mAsyncThread) AndAlso Not mCancelOperation) Then
       mAsyncInProgress = False
       RaiseEvent DataReady(result)
-      mLastContents = result
+      If Not mAsyncInProgress Then mLastContents = result
+    Else
+      mAsyncInProgress = False
     End If
     GetURL = result
-    mAsyncInProgress = False
 
   End Function
 
@@ -175,9 +178,11 @@ Public Class InetCtrl
       mAsyncThread = New Thread(AddressOf GetURL)
       mAsyncThread.IsBackground = True
       mLastContents = Nothing
+      mAsyncInProgress = True
       mAsyncThread.Start(url)
     Catch ex As Exception
       WriteLog("Error in routine GetURLAsync : " & ex.Message)
+      Throw
     End Try
   End Sub
 
@@ -229,11 +234,6 @@ Public Class InetCtrl
 
   Sub ServerCmdAsync(Url As String, Cmd As String, Optional Data As String = "")
 
-    ' Set parms
-    mUrl = Url
-    mCmd = Cmd
-    mData = Data
-
     ' Refuse if a previous thread is still in progress
     If Not (mAsyncThread Is Nothing) Then
       If mAsyncThread.IsAlive AndAlso mAsyncInProgress Then
@@ -242,6 +242,11 @@ Public Class InetCtrl
         Throw New Exception("Error in InetCtl.ServerCmdAsync : Previous internet request is still in progress.")
       End If
     End If
+
+    ' Set parms
+    mUrl = Url
+    mCmd = Cmd
+    mData = Data
 
     ' Do the asynchronous call
     Try
@@ -273,7 +278,7 @@ Public Class InetCtrl
     Dim reader As StreamReader
     Dim writer As StreamWriter
     Dim myHttpWebRequest As HttpWebRequest
-    Dim resp As HttpWebResponse
+    Dim resp As HttpWebResponse = Nothing
     Dim result As String = ""
 
     '****************************************************
@@ -353,6 +358,8 @@ Public Class InetCtrl
           WriteLog(ex.StackTrace)
           result = ""
 
+        Finally
+          If resp IsNot Nothing Then resp.Close()
         End Try
         Exit For
       Next
@@ -396,7 +403,13 @@ Public Class InetCtrl
             ' and then into a byte array.  Double conversion is
             ' required because response data contains encrypted
             ' information.
-            ResponseDataByte = Convert.FromBase64String(result)
+            Try
+              ResponseDataByte = Convert.FromBase64String(result)
+            Catch ex As FormatException
+              ' Not base64: the checksum below fails, so a resend is asked for.
+              ResponseDataByte = {}
+              ResponseHash = ""
+            End Try
             result = Encoding.UTF8.GetString(ResponseDataByte) ' Convert to characters
             ResponseDataByte = Encoding.UTF8.GetBytes(result)  ' Convert to bytes
 
@@ -444,9 +457,10 @@ ExitSubHere:
       mAsyncInProgress = False
       RaiseEvent DataReady(result)
       If Not mAsyncInProgress Then mLastContents = result
+    Else
+      mAsyncInProgress = False
     End If
     ServerCmdDoWork = result
-    mAsyncInProgress = False
 
   End Function
 

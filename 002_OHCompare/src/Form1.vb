@@ -122,8 +122,12 @@ Public Class Form1
     End Sub
 
     Private Sub Button2_Click(sender As Object, e As EventArgs) Handles Button2.Click
-        hMutex.ReleaseMutex()
-        hMutex.Close()
+        Try
+            hMutex.ReleaseMutex()
+            hMutex.Close()
+        Catch ex As Exception
+            WriteLog("Error in OHCompare.Button2_Click: " & ex.Message)
+        End Try
     End Sub
 
 

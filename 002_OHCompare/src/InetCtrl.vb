@@ -147,16 +147,17 @@ Public Class InetCtrl
                 SetBasicAuthHeader(request, mWebUsername, mWebPassword)
             End If
 
-            Dim wr As HttpWebResponse = CType(request.GetResponse(), HttpWebResponse)
+            Using wr As HttpWebResponse = CType(request.GetResponse(), HttpWebResponse)
 
-            Dim sr As New IO.StreamReader(wr.GetResponseStream())
+                Dim sr As New IO.StreamReader(wr.GetResponseStream())
 
-            Response = sr.ReadToEnd()
+                Response = sr.ReadToEnd()
 
-            mStatusCode = CInt(wr.StatusCode)
-            mStatusDescription = wr.StatusDescription
+                mStatusCode = CInt(wr.StatusCode)
+                mStatusDescription = wr.StatusDescription
 
-            wr.Close()
+                wr.Close()
+            End Using
 
         Catch ex As WebException
 
@@ -164,6 +165,7 @@ Public Class InetCtrl
                 Dim res As HttpWebResponse = CType(ex.Response, HttpWebResponse)
                 mStatusCode = CInt(res.StatusCode)
                 mStatusDescription = res.StatusDescription
+                res.Close()
             Else
                 mStatusCode = (0 - CInt(ex.Status))
                 mStatusDescription = ex.Message
@@ -186,12 +188,14 @@ Public Class InetCtrl
         If Thread.CurrentThread.Equals(mAsyncThread) AndAlso Not mCancelOperation Then
             mAsyncInProgress = False
             RaiseEvent DataReady(Response)
-            mLastContents = Response
+            If Not mAsyncInProgress Then
+                mLastContents = Response
+            End If
+        Else
+            mAsyncInProgress = False
         End If
 
         GetURL = Response
-
-        mAsyncInProgress = False
 
     End Function
 
@@ -211,10 +215,12 @@ Public Class InetCtrl
 
             mLastContents = Nothing
 
+            mAsyncInProgress = True
             mAsyncThread.Start(url)
 
         Catch ex As Exception
             WriteLog("Error in routine GetURLAsync : " & ex.Message)
+            Throw
         End Try
 
     End Sub
@@ -256,15 +262,15 @@ Public Class InetCtrl
 
     Public Sub ServerCmdAsync(ByVal Url As String, ByVal Cmd As String, Optional ByVal Data As String = "")
 
-        mUrl = Url
-        mCmd = Cmd
-        mData = Data
-
         If mAsyncThread IsNot Nothing AndAlso mAsyncThread.IsAlive AndAlso mAsyncInProgress Then
             WriteLog("Error in ServerCmdAsnyc. Previous internet request is still in progress.")
             WriteLog("Cmd=" & Cmd & "; Data=" & Data)
             Throw New Exception("Error in InetCtl.ServerCmdAsync : Previous internet request is still in progress.")
         End If
+
+        mUrl = Url
+        mCmd = Cmd
+        mData = Data
 
         Try
 
@@ -331,17 +337,18 @@ Public Class InetCtrl
                     writer.Write(Send)
                     writer.Close()
 
-                    Dim response As HttpWebResponse = CType(request.GetResponse(), HttpWebResponse)
+                    Using response As HttpWebResponse = CType(request.GetResponse(), HttpWebResponse)
 
-                    Dim responseStream As IO.Stream = response.GetResponseStream()
+                        Dim responseStream As IO.Stream = response.GetResponseStream()
 
-                    ReceivedHash = New IO.StreamReader(responseStream).ReadToEnd()
+                        ReceivedHash = New IO.StreamReader(responseStream).ReadToEnd()
 
-                    mStatusCode = CInt(response.StatusCode)
-                    mStatusDescription = response.StatusDescription
+                        mStatusCode = CInt(response.StatusCode)
+                        mStatusDescription = response.StatusDescription
 
-                    responseStream.Close()
-                    response.Close()
+                        responseStream.Close()
+                        response.Close()
+                    End Using
 
                     Exit For
 
@@ -351,6 +358,7 @@ Public Class InetCtrl
                         Dim res As HttpWebResponse = CType(ex.Response, HttpWebResponse)
                         mStatusCode = CInt(res.StatusCode)
                         mStatusDescription = res.StatusDescription
+                        res.Close()
                     Else
                         mStatusCode = (0 - CInt(ex.Status))
                         mStatusDescription = ex.Message
@@ -410,7 +418,13 @@ Public Class InetCtrl
 
                     ' Compute the Hash
                     Dim b() As Byte
-                    b = Convert.FromBase64String(ReceivedHash)
+                    Try
+                        b = Convert.FromBase64String(ReceivedHash)
+                    Catch ex As FormatException
+                        ' Not base64: the checksum below fails, so a resend is asked for.
+                        b = {}
+                        ServerHash = ""
+                    End Try
                     ReceivedHash = Encoding.UTF8.GetString(b)
                     b = Encoding.UTF8.GetBytes(ReceivedHash)
                     Hash = BitConverter.ToString(shaM.ComputeHash(b)).Replace("-", "").ToLower()
@@ -456,11 +470,11 @@ Public Class InetCtrl
             If Not mAsyncInProgress Then
                 mLastContents = ReceivedHash
             End If
+        Else
+            mAsyncInProgress = False
         End If
 
         ServerCmdDoWork = ReceivedHash
-
-        mAsyncInProgress = False
 
     End Function
 

@@ -71,8 +71,11 @@ Public Class InstallHelper
             DownloadProgress = 101
         Else
             DownloadProgress = -1
-            ErrorMsg = e.Error.Message
-            If (Not e.Error.InnerException Is Nothing) Then ErrorMsg += vbNewLine & e.Error.InnerException.Message
+            ' A cancelled download may come with no error.
+            If (Not e.Error Is Nothing) Then
+                ErrorMsg = e.Error.Message
+                If (Not e.Error.InnerException Is Nothing) Then ErrorMsg += vbNewLine & e.Error.InnerException.Message
+            End If
         End If
     End Sub
 
