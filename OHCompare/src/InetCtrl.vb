@@ -171,15 +171,15 @@ Public Class InetCtrl
                 mStatusDescription = ex.Message
             End If
 
-            WriteLog("Error in GetURL: " & CStr(mStatusDescription) & " (" & CStr(mStatusCode) & ")")
-            WriteLog("Url = " & CStr(url))
+            WriteLog("Error in GetURL: " & mStatusDescription & " (" & mStatusCode & ")")
+            WriteLog("Url = " & url)
             WriteLog(ex.StackTrace)
             Response = ""
 
         Catch ex As Exception
 
             WriteLog("Error in GetURL: " & ex.Message)
-            WriteLog("Url = " & CStr(url))
+            WriteLog("Url = " & url)
             WriteLog(ex.StackTrace)
             Response = ""
 
@@ -296,11 +296,11 @@ Public Class InetCtrl
 
         Dim retry As Integer = 0
         Dim shaM As New SHA1Managed
-        Dim ReceivedHash As String = ""
+        Dim ReceivedData As String = ""
         Dim Send As String
         Dim Hash As String
         Dim Parts() As String
-        Dim GoodLength As Boolean
+        Dim GoodResponse As Boolean
         Dim ServerHash As String
         Dim HashMismatch As Boolean
 
@@ -341,7 +341,7 @@ Public Class InetCtrl
 
                         Dim responseStream As IO.Stream = response.GetResponseStream()
 
-                        ReceivedHash = New IO.StreamReader(responseStream).ReadToEnd()
+                        ReceivedData = New IO.StreamReader(responseStream).ReadToEnd()
 
                         mStatusCode = CInt(response.StatusCode)
                         mStatusDescription = response.StatusDescription
@@ -364,32 +364,32 @@ Public Class InetCtrl
                         mStatusDescription = ex.Message
                     End If
 
-                    WriteLog("Error in OHLib.InetCtrl.ServerCmdDoWork: " & CStr(mStatusDescription) & " (" & CStr(mStatusCode) & ")")
-                    WriteLog("Url = " & CStr(mUrl))
+                    WriteLog("Error in OHLib.InetCtrl.ServerCmdDoWork: " & mStatusDescription & " (" & mStatusCode & ")")
+                    WriteLog("Url = " & mUrl)
                     WriteLog(ex.StackTrace)
-                    ReceivedHash = ""
+                    ReceivedData = ""
 
                 Catch ex As Exception
                     mStatusCode = -996
                     mStatusDescription = "Unexpected error in ServerCmdDoWork. See error log."
 
                     WriteLog("Error in OHLib.InetCtrl.ServerCmdDoWork: " & ex.Message)
-                    WriteLog("Url = " & CStr(mUrl))
+                    WriteLog("Url = " & mUrl)
                     WriteLog(ex.StackTrace)
-                    ReceivedHash = ""
+                    ReceivedData = ""
                     Exit For
                 End Try
             Next i
 
-            If ReceivedHash = "" Then
+            If ReceivedData = "" Then
                 HashMismatch = False
                 Exit Do
             End If
 
             ' Trap server response errors here
             HashMismatch = False
-            Parts = Split(ReceivedHash, ">>")
-            GoodLength = True
+            Parts = Split(ReceivedData, ">>")
+            GoodResponse = True
 
             Dim returncode As String
             If UBound(Parts) = 2 And Len(Parts(0)) = 0 Then
@@ -404,29 +404,29 @@ Public Class InetCtrl
                     mStatusCode = -997
                     mStatusDescription = "Server reported bad packet format. See error log."
 
-                    WriteLog("Server reported bad packet format : " & vbCrLf & ReceivedHash)
-                    ReceivedHash = ""
+                    WriteLog("Server reported bad packet format : " & vbCrLf & ReceivedData)
+                    ReceivedData = ""
 
                 ElseIf returncode = "OK" Then
 
                     ' Get to the server response by parsing off the header.
-                    ReceivedHash = Parts(2)
+                    ReceivedData = Parts(2)
 
                     ' Get the hash value and the returned data
-                    ServerHash = Left(ReceivedHash, 40)
-                    ReceivedHash = Mid(ReceivedHash, 41)
+                    ServerHash = Left(ReceivedData, 40)
+                    ReceivedData = Mid(ReceivedData, 41)
 
                     ' Compute the Hash
                     Dim b() As Byte
                     Try
-                        b = Convert.FromBase64String(ReceivedHash)
+                        b = Convert.FromBase64String(ReceivedData)
                     Catch ex As FormatException
                         ' Not base64: the checksum below fails, so a resend is asked for.
                         b = {}
                         ServerHash = ""
                     End Try
-                    ReceivedHash = Encoding.UTF8.GetString(b)
-                    b = Encoding.UTF8.GetBytes(ReceivedHash)
+                    ReceivedData = Encoding.UTF8.GetString(b)
+                    b = Encoding.UTF8.GetBytes(ReceivedData)
                     Hash = BitConverter.ToString(shaM.ComputeHash(b)).Replace("-", "").ToLower()
 
                     If Hash <> ServerHash Then
@@ -437,16 +437,16 @@ Public Class InetCtrl
                         WriteLog("Bad checksum on incoming data. Requesting a resend from server.")
                     End If
                 Else
-                    GoodLength = False
+                    GoodResponse = False
                 End If
             End If
 
-            If UBound(Parts) <> 2 OrElse Len(Parts(0)) <> 0 OrElse Not GoodLength Then
+            If UBound(Parts) <> 2 OrElse Len(Parts(0)) <> 0 OrElse Not GoodResponse Then
 
                 mStatusCode = -998
                 mStatusDescription = "Unknown response from server. See error log."
-                WriteLog("Unknown response from server: " & vbCrLf & ReceivedHash)
-                ReceivedHash = ""
+                WriteLog("Unknown response from server: " & vbCrLf & ReceivedData)
+                ReceivedData = ""
 
             End If
 
@@ -461,27 +461,27 @@ Public Class InetCtrl
 
             WriteLog("Error in ServerCmd: Bad checksum.")
             WriteLog("Url = " & mUrl)
-            ReceivedHash = ""
+            ReceivedData = ""
         End If
 
         If Thread.CurrentThread.Equals(mAsyncThread) AndAlso Not mCancelOperation Then
             mAsyncInProgress = False
-            RaiseEvent DataReady(ReceivedHash)
+            RaiseEvent DataReady(ReceivedData)
             If Not mAsyncInProgress Then
-                mLastContents = ReceivedHash
+                mLastContents = ReceivedData
             End If
         Else
             mAsyncInProgress = False
         End If
 
-        ServerCmdDoWork = ReceivedHash
+        ServerCmdDoWork = ReceivedData
 
     End Function
 
     Public Function CancelAsyncOperation() As Integer
         On Error GoTo ErrHandler
         If Not mAsyncThread Is Nothing Then
-            If (CType(mAsyncThread, Thread).IsAlive) Then
+            If (mAsyncThread.IsAlive) Then
                 mCancelOperation = True
                 mAsyncThread = Nothing
                 mAsyncInProgress = False
@@ -585,9 +585,7 @@ ErrHandler:
     End Function
 
     Public Function Version() As String
-        Dim s As String
-        s = "1.5"
-        Return s
+        Return "1.5"
     End Function
 
 
