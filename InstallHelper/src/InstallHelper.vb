@@ -16,7 +16,7 @@ Public Class InstallHelper
       "kernel32.dll" (ByVal lpString As String) _
       As UInt16
 
-    Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub InstallHelper_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         ' Registering the same strings gives the installer's process the same message numbers, so
         ' both sides agree on them.
         WM_REQUESTPROGRESS = RegisterWindowMessage("WM_OHREQUESTPROGRESS")
@@ -24,26 +24,25 @@ Public Class InstallHelper
         WM_REQUESTSHUTDOWN = RegisterWindowMessage("WM_OHREQUESTSHUTDOWN")
     End Sub
 
-    Private Sub Form1_Shown(sender As Object, e As EventArgs) Handles MyBase.Shown
-        Dim T() As String
+    Private Sub InstallHelper_Shown(sender As Object, e As EventArgs) Handles MyBase.Shown
+        Dim Args() As String
         Dim DownloadURL As Uri
         Dim LocalFilePath As String
 
         System.Net.ServicePointManager.Expect100Continue = True
-        '0x00000C00 = Tls12
-        System.Net.ServicePointManager.SecurityProtocol = CType(3072, System.Net.SecurityProtocolType)
+        System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
 
-        T = Environment.GetCommandLineArgs
+        Args = Environment.GetCommandLineArgs
 
         ' Index 0 is the program path, so this requires exactly two arguments: the web address and
         ' the local file path.
-        If (UBound(T) = 2) Then
+        If (UBound(Args) = 2) Then
             AddHandler Inet.DownloadFileCompleted, New ComponentModel.AsyncCompletedEventHandler(AddressOf Me.DownloadCompleteCallback)
             AddHandler Inet.DownloadProgressChanged, New Net.DownloadProgressChangedEventHandler(AddressOf Me.DownloadProgressCallback)
             ' A changing query value makes each request address differ, so a cache does not return
             ' an older copy.
-            DownloadURL = New System.Uri(T(1) + "?x=" & Environment.TickCount)
-            LocalFilePath = T(2)
+            DownloadURL = New System.Uri(Args(1) + "?x=" & Environment.TickCount)
+            LocalFilePath = Args(2)
 
             Try
                 Inet.DownloadFileAsync(DownloadURL, LocalFilePath)
