@@ -20,9 +20,8 @@ Public MustInherit Class MyDb
 
 
     Public Sub New(strVal As String, ParamType As ParamTypeEnum) ' connection string or conection provider
-        ' ParamType 0 is ParamTypeEnum.DbPath. Any other value treats strVal as a connection
-        ' string.
-        If ParamType = 0 Then ' conn provider
+        ' Any ParamType other than DbPath treats strVal as a connection string.
+        If ParamType = ParamTypeEnum.DbPath Then ' conn provider
             DbPath = strVal
             If Not My.Computer.FileSystem.FileExists(Me.DbPath) Then
                 Err.Raise(vbObjectError + 1, "MyDAO", "Error 'File not found' in MyDAO.New")
