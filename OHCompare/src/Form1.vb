@@ -16,7 +16,6 @@ Public Class Form1
         Dim sArgs() As String
         Dim sArray() As String
         Dim s As String
-        Dim errObj As Exception
         'V6: loop thru sArgs instead of assuming the first one is the desired arg....
         sArgs = System.Environment.GetCommandLineArgs()
         Task = "NA"
@@ -29,7 +28,6 @@ Public Class Form1
                 Try
                     Task = sArray(1)
                 Catch ex As Exception
-                    errObj = ex
                     Task = "NA"
                 End Try
             End If
@@ -131,7 +129,7 @@ Public Class Form1
     End Sub
 
 
-    Friend Sub PutMsg(Optional s As [String] = "")
+    Friend Sub PutMsg(Optional s As String = "")
         ' Calls from other threads re-enter PutMsg on the UI thread.
         If (txtMsg.InvokeRequired) Then
             Dim d As New PutMsgCallback(AddressOf PutMsg)
