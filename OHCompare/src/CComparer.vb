@@ -84,7 +84,7 @@ Public Class CComparer
                 MainForm.PutMsg(Tables(TableIndex))
                 pKey = MyOleDb.GetPrimaryKey(Tables(TableIndex), dbOff.mCon)
                 sql = "SELECT * FROM `" & Tables(TableIndex) & "` ORDER BY `" & pKey & "`"
-                rs = mInetCtl.ServerCmd(mServerURL, "FetchRS", mInetCtl.MakePacketElement(sql))
+                rs = mInetCtl.ServerCmd(mServerURL, SVRCMD_FetchRS, mInetCtl.MakePacketElement(sql))
                 If IsOHRunning() Then GoTo Halt
                 dtSvr = dbOff.GetDataTable(Tables(TableIndex), False, False)
                 ParseToRS(rs, dtSvr)
@@ -108,7 +108,7 @@ Public Class CComparer
                 Else
                     sql = "SELECT * FROM `" & Tables(TableIndex) & "` ORDER BY `" & pKey & "`"
                 End If
-                rs = mInetCtl.ServerCmd(mServerURL, "FetchRS", mInetCtl.MakePacketElement(sql))
+                rs = mInetCtl.ServerCmd(mServerURL, SVRCMD_FetchRS, mInetCtl.MakePacketElement(sql))
                 If IsOHRunning() Then GoTo Halt
                 dtSvr = dbNames.GetDataTable(Tables(TableIndex), False, False)
                 ParseToRS(rs, dtSvr)
@@ -445,7 +445,7 @@ Halt:
                 '=== Upload the log to the server.
                 msg = mInetCtl.MakePacketElement("0") & mInetCtl.MakePacketElement(GetComputerName()) _
                         & mInetCtl.MakePacketElement(log)
-                res = mInetCtl.ServerCmd(mServerURL, "UploadLog", msg)
+                res = mInetCtl.ServerCmd(mServerURL, SVRCMD_UploadLog, msg)
                 If res = "0>>Ok" Then
                     '=== Update the logfile upload ID
                     sql = "UPDATE `Local Data` SET `Data1`='" & QuoteApostrophe(lastUploadID) & "' WHERE `Key`='LastLogUpload'"
